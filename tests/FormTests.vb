@@ -1,0 +1,64 @@
+' The program's jobs, pressed through Form1 as the program creates it, each in a fresh working folder.
+Public Class FormTests
+    ' Form1 shown in a fresh working folder whose Config.xml is the shipped one, with port 14330 and this password.
+    Private Shared Function Start(Optional password As String = "welsatix") As Form1
+        Dim folder = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
+        Directory.CreateDirectory(folder)
+        Dim config = File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Config.xml"))
+        File.WriteAllText(Path.Combine(folder, "Config.xml"), config.Replace(",1433<", ",14330<").Replace(">welsatix<", ">" & password & "<"))
+        Directory.SetCurrentDirectory(folder)
+        SqlClient.SqlConnection.ClearAllPools()
+        Dim f As New Form1
+        f.Show()
+        Return f
+    End Function
+
+    ' Types the SQL, presses the button and returns the text of the message box that this shows, closing it, or "".
+    Private Shared Function Press(f As Form, button As String, Optional sql As String = "") As String
+        f.Controls("RichTextBox1").Text = sql
+        Dim shown = ""
+        Dim timer As New Timer With {.Interval = 50}
+        AddHandler timer.Tick, Sub()
+                                   For Each box As Form In Application.OpenForms
+                                       If box.GetType().Name = "MessageBoxForm" Then
+                                           shown = box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box)
+                                           box.Close()
+                                           Exit For
+                                       End If
+                                   Next
+                               End Sub
+        timer.Start()
+        CType(f.Controls(button), Button).PerformClick()
+        timer.Dispose()
+        Return shown
+    End Function
+
+    Private Shared Function Grid(f As Form) As DataTable
+        Return CType(f.Controls("DataGridView1"), DataGridView).DataSource
+    End Function
+
+    <Fact>
+    Public Sub StartEncryptsThePasswordAndTheNextStartReadsIt()
+        Dim f = Start()
+        Dim ds As New DataSet
+        ds.ReadXml("Config.xml")
+        Dim stored = ds.Tables(0).Rows(0)("Password")
+        Assert.NotEqual("welsatix", stored)
+        Assert.Equal("welsatix", f.Decrypt(stored, "YOUR_PASSPHRASE", "YOUR_SALT"))
+        Dim second As New Form1
+        second.Show()
+        Assert.Contains(";pwd=welsatix;", second.sql_conn.ConnectionString)
+    End Sub
+
+    <Fact>
+    Public Sub SqliteShowsTheRowsOrTheError()
+        Dim f = Start()
+        Press(f, "Button1", "create table t(id integer primary key, name text)")
+        Press(f, "Button1", "insert into t(name) values('a'), ('b')")
+        Assert.Contains("syntax error", Press(f, "Button1", "selec * from t"))
+        Assert.Equal("", Press(f, "Button1", "select * from t"))
+        Assert.Equal(2, Grid(f).Rows.Count)
+        Assert.Equal({2L, "b"}, Grid(f).Rows(1).ItemArray)
+    End Sub
+
+End Class
