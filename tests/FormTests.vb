@@ -1,5 +1,11 @@
-' The program's jobs, pressed through Form1 as the program creates it, each in a fresh working folder.
+' The program's jobs, pressed through Form1 as the program creates it, each in a fresh working folder,
+' against the SQL Server stand-in of stubs/ started here.
 Public Class FormTests
+    Shared Sub New()
+        Call New Threading.Thread(Sub() SqlServer.Main({"14330", "sa", "welsatix"})) With {.IsBackground = True}.Start()
+        Threading.Thread.Sleep(1000)
+    End Sub
+
     ' Form1 shown in a fresh working folder whose Config.xml is the shipped one, with port 14330 and this password.
     Private Shared Function Start(Optional password As String = "welsatix") As Form1
         Dim folder = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
@@ -61,4 +67,14 @@ Public Class FormTests
         Assert.Equal({2L, "b"}, Grid(f).Rows(1).ItemArray)
     End Sub
 
+    <Fact>
+    Public Sub SqlServerShowsTheRowsOrTheError()
+        Dim f = Start()
+        Press(f, "Button2", "create table t(id int, name nvarchar(20), d datetime, image image)")
+        Press(f, "Button2", "insert into t values(1, 'a', '2021-03-04 05:06:07', x'0102')")
+        Assert.Contains("syntax error", Press(f, "Button2", "selec * from t"))
+        Assert.Equal("", Press(f, "Button2", "select * from t"))
+        Assert.Equal({1L, "a", New Date(2021, 3, 4, 5, 6, 7), New Byte() {1, 2}}, Grid(f).Rows(0).ItemArray)
+        Assert.Contains("Login failed for user 'sa'.", Press(Start("wrong"), "Button2", "select 1"))
+    End Sub
 End Class
