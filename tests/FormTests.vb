@@ -77,4 +77,17 @@ Public Class FormTests
         Assert.Equal({1L, "a", New Date(2021, 3, 4, 5, 6, 7), New Byte() {1, 2}}, Grid(f).Rows(0).ItemArray)
         Assert.Contains("Login failed for user 'sa'.", Press(Start("wrong"), "Button2", "select 1"))
     End Sub
+
+    <Fact>
+    Public Sub TransferCopiesTheRowsOfTheTablesThatSqlServerHas()
+        Dim f = Start()
+        Press(f, "Button1", "create table items(id integer primary key, name text, d integer, image blob)")
+        Press(f, "Button1", "insert into items values(1, 'a', 1609459200, x'0102'), (2, '', 1614859567, x'03')")
+        Press(f, "Button1", "create table notes(id integer)")
+        Press(f, "Button2", "create table items(id int, name nvarchar(20), d datetime, image image)")
+        Assert.Equal("Done", Press(f, "btTransfer"))
+        Press(f, "Button2", "select * from items order by id")
+        Assert.Equal({1L, "a", New Date(2021, 1, 1), New Byte() {1, 2}}, Grid(f).Rows(0).ItemArray)
+        Assert.Equal({2L, DBNull.Value, New Date(2021, 3, 4, 12, 6, 7), New Byte() {3}}, Grid(f).Rows(1).ItemArray)
+    End Sub
 End Class
