@@ -4,7 +4,7 @@
 ' in the working folder.
 Public Module SqlServer
     Private LoginName, LoginPassword As String
-    ' NVARCHAR(max) with the collation Latin1_General, case-insensitive
+    ' NVARCHAR(max) with the collation of LCID 1033, sort order 52
     Private ReadOnly NVarCharMax As Byte() = {&HE7, 255, 255, 9, 4, &HD0, 0, &H34}
 
     Public Sub Main(args As String())
@@ -35,7 +35,7 @@ Public Module SqlServer
                     Case 1 ' SQL batch: its text follows ALL_HEADERS
                         Dim start = BitConverter.ToInt32(message, 0)
                         Run(db, New List(Of Object) From {Encoding.Unicode.GetString(message, start, message.Length - start)}, Nothing, w)
-                    Case 3
+                    Case 3 ' RPC
                         Rpc(db, message, w)
                 End Select
                 Send(s, reply.ToArray())
