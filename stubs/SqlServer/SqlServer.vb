@@ -14,6 +14,7 @@ Public Module SqlServer
         listener.Start()
         Do
             Dim client = listener.AcceptTcpClient()
+            client.NoDelay = True ' a reply's header and payload go out at once, not a delayed acknowledgement apart
             Call New Threading.Thread(AddressOf Serve) With {.IsBackground = True}.Start(client)
         Loop
     End Sub
@@ -101,7 +102,8 @@ Public Module SqlServer
             Fail(w, 18456, 14, "Login failed for user '" & user & "'.")
             Return Nothing
         End If
-        Dim db As New SQLiteConnection("Data Source=" & Path.GetFullPath(Text(m, 68) & ".s3db"))
+        ' Commits go on without waiting for the disk: what a stand-in holds is for tries and tests.
+        Dim db As New SQLiteConnection("Synchronous=Off;Data Source=" & Path.GetFullPath(Text(m, 68) & ".s3db"))
         db.Open()
         ' LOGINACK for TDS 7.4 from "SQLite" 15.0, then ENVCHANGE to the collation
         w.Write(New Byte() {&HAD, 22, 0, 1, &H74, 0, 0, 4, 6})
@@ -150,8 +152,17 @@ Public Module SqlServer
     ' Runs values(0) on SQLite with the parameters from values(2) on, and answers each result set and the rows affected.
     Private Sub Run(db As SQLiteConnection, values As List(Of Object), names As List(Of String), w As BinaryWriter)
         Dim sql As String = Regex.Replace(CStr(values(0)), "^\s*select\s+top\s+(\d+)\s+(.*)$", "select $2 limit $1", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-        If Regex.IsMatch(sql, "^\s*set\s+identity_insert\s", RegexOptions.IgnoreCase) Then
-            ' SQLite takes values for its key columns without it
+        Dim identityInsert = Regex.Match(sql, "^\s*set\s+identity_insert\s+(\S+)", RegexOptions.IgnoreCase)
+        If identityInsert.Success Then
+            ' SQLite takes values for its key columns without it; SQL Server refuses it for a table whose
+            ' columns have no identity, here one whose declared type names none.
+            Using identity As New SQLiteCommand("select count(*) from pragma_table_info(@table) where type like '%identity%'", db)
+                identity.Parameters.AddWithValue("@table", identityInsert.Groups(1).Value)
+                If CLng(identity.ExecuteScalar()) = 0 Then
+                    Fail(w, 8106, 16, "Table '" & identityInsert.Groups(1).Value & "' does not have the identity property. Cannot perform SET operation.")
+                    Return
+                End If
+            End Using
             Done(w, 0, 0)
             Return
         End If
