@@ -51,7 +51,7 @@ Public Class Form1
         Dim ColList As String = ""
         For i = 1 To dt_table.Rows.Count
             Try
-                Dim i2 As Int16
+                Dim i2 As Integer
                 Dim tablename As String
                 tablename = dt_table.Rows(i - 1).Item("name")
                 Dim cmdsqrLite As SQLite.SQLiteDataAdapter = New SQLite.SQLiteDataAdapter("select * from " & tablename & " limit 0 ", sql_connLite)
@@ -82,11 +82,16 @@ Public Class Form1
                 cmdsqrLite2.Fill(dtsqlrLite2)
                 sql_conn.Open()
                 Dim cmdInsert As SqlClient.SqlDataAdapter = New SqlClient.SqlDataAdapter("SET IDENTITY_INSERT " & tablename & " ON", sql_conn)
-                cmdInsert.SelectCommand.ExecuteNonQuery()
+                Try
+                    cmdInsert.SelectCommand.ExecuteNonQuery()
+                Catch ex As Exception
+                    ' a table without an identity column takes its rows without it
+                End Try
                 For i2 = 1 To dtsqlServer.Columns.Count
                     ColList = ColList & "," & dtsqlServer.Columns(i2 - 1).DataType.ToString
 
                 Next
+                Dim RowError As String = ""
                 For i2 = 1 To dtsqlrLite2.Rows.Count
                     Dim i3 As Int16
                     Dim ColInsert As String
@@ -140,7 +145,7 @@ Public Class Form1
                             cmdInsert_NoUpdate.SelectCommand.ExecuteNonQuery()
 
                         Catch ex2 As Exception
-
+                            RowError = ex2.Message
                         End Try
 
 
@@ -151,12 +156,15 @@ Public Class Form1
 
 
                 sql_conn.Close()
-
+                If RowError <> "" Then
+                    MsgBox(tablename & ": " & RowError)
+                End If
 
             Catch ex As Exception
                 If sql_conn.State = ConnectionState.Open Then
                     sql_conn.Close()
                 End If
+                MsgBox(ex.Message)
             End Try
         Next
         MsgBox("Done")

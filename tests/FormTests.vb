@@ -19,7 +19,7 @@ Public Class FormTests
         Return f
     End Function
 
-    ' Types the SQL, presses the button and returns the text of the message box that this shows, closing it, or "".
+    ' Types the SQL, presses the button and returns the texts of the message boxes that this shows, a line apart, closing them, or "".
     Private Shared Function Press(f As Form, button As String, Optional sql As String = "") As String
         f.Controls("RichTextBox1").Text = sql
         Dim shown = ""
@@ -27,7 +27,7 @@ Public Class FormTests
         AddHandler timer.Tick, Sub()
                                    For Each box As Form In Application.OpenForms
                                        If box.GetType().Name = "MessageBoxForm" Then
-                                           shown = box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box)
+                                           shown &= If(shown = "", "", vbLf) & box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box)
                                            box.Close()
                                            Exit For
                                        End If
@@ -79,15 +79,20 @@ Public Class FormTests
     End Sub
 
     <Fact>
-    Public Sub TransferCopiesTheRowsOfTheTablesThatSqlServerHas()
+    Public Sub TransferCopiesTheRowsOfTheTablesThatSqlServerHasAndTellsWhatItCouldNot()
         Dim f = Start()
         Press(f, "Button1", "create table items(id integer primary key, name text, d integer, image blob)")
         Press(f, "Button1", "insert into items values(1, 'a', 1609459200, x'0102'), (2, '', 1614859567, x'03')")
         Press(f, "Button1", "create table notes(id integer)")
-        Press(f, "Button2", "create table items(id int, name nvarchar(20), d datetime, image image)")
-        Assert.Equal("Done", Press(f, "btTransfer"))
+        Press(f, "Button1", "insert into notes with recursive n(x) as (select 1 union all select x + 1 from n where x < 32768) select x from n union all select 1")
+        Press(f, "Button1", "create table gone(id integer)")
+        Press(f, "Button2", "create table items(id int identity(1,1), name nvarchar(20), d datetime, image image)")
+        Press(f, "Button2", "create table notes(id int primary key)")
+        Assert.Matches("^notes: [^\n]*\nUNIQUE constraint failed: notes.id\n[\s\S]*no such table: gone\n[\s\S]*\nDone$", Press(f, "btTransfer"))
         Press(f, "Button2", "select * from items order by id")
         Assert.Equal({1L, "a", New Date(2021, 1, 1), New Byte() {1, 2}}, Grid(f).Rows(0).ItemArray)
         Assert.Equal({2L, DBNull.Value, New Date(2021, 3, 4, 12, 6, 7), New Byte() {3}}, Grid(f).Rows(1).ItemArray)
+        Press(f, "Button2", "select count(*) from notes")
+        Assert.Equal(32768L, Grid(f).Rows(0)(0))
     End Sub
 End Class
