@@ -171,7 +171,6 @@ Public Class Form1
     End Sub
     Public Function Decrypt(cipherText As String, passPhrase As String, saltvalue As String) As String
 
-        Dim hashAlgorithm = "SHA1"
         Dim passwordIterations = 2
         Dim keySize = 256
         Dim initVector = "@1B2c3D4e5F6g7H8"
@@ -205,7 +204,6 @@ Public Class Form1
         Return val
     End Function
     Public Function Encrypt(plainText As String, PassPhrase As String, SaltValue As String, Optional ToInteger As Boolean = False) As String
-        Dim hashAlgorithm = "SHA1"
         Dim passwordIterations = 2
         Dim keySize = 256
         Dim initVector = "@1B2c3D4e5F6g7H8"
@@ -228,8 +226,6 @@ Public Class Form1
         cryptoStream.Close()
         Dim CipherText As String = Convert.ToBase64String(cipherTextBytes)
 
-        If ToInteger Then
-        End If
         Return CipherText
     End Function
 
