@@ -54,9 +54,9 @@ Public Class Form1
                 Dim i2 As Integer
                 Dim tablename As String
                 tablename = dt_table.Rows(i - 1).Item("name")
-                Dim cmdsqrLite As SQLite.SQLiteDataAdapter = New SQLite.SQLiteDataAdapter("select * from " & tablename & " limit 0 ", sql_connLite)
+                Dim cmdsqlrLite As SQLite.SQLiteDataAdapter = New SQLite.SQLiteDataAdapter("select * from " & tablename & " limit 0 ", sql_connLite)
                 Dim dtsqlrLite As DataTable = New DataTable
-                cmdsqrLite.Fill(dtsqlrLite)
+                cmdsqlrLite.Fill(dtsqlrLite)
 
                 Dim cmdsqlServer As SqlClient.SqlDataAdapter = New SqlClient.SqlDataAdapter("select top 0 * from " & tablename, sql_conn)
                 Dim dtsqlServer As DataTable = New DataTable
@@ -77,9 +77,9 @@ Public Class Form1
                         End If
                     End If
                 Next
-                Dim cmdsqrLite2 As SQLite.SQLiteDataAdapter = New SQLite.SQLiteDataAdapter("select " & InsertColST & " from " & tablename, sql_connLite)
+                Dim cmdsqlrLite2 As SQLite.SQLiteDataAdapter = New SQLite.SQLiteDataAdapter("select " & InsertColST & " from " & tablename, sql_connLite)
                 Dim dtsqlrLite2 As DataTable = New DataTable
-                cmdsqrLite2.Fill(dtsqlrLite2)
+                cmdsqlrLite2.Fill(dtsqlrLite2)
                 sql_conn.Open()
                 Dim cmdInsert As SqlClient.SqlDataAdapter = New SqlClient.SqlDataAdapter("SET IDENTITY_INSERT " & tablename & " ON", sql_conn)
                 Try
